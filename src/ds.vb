@@ -172,11 +172,14 @@ Module ds
 
         For i As Integer = 0 To iCount - 1
             StreamConfig.GetStreamCaps(i, pmt, pSCC)
-            Marshal.PtrToStructure(pmt.formatPtr, vih)
-            Marshal.PtrToStructure(pSCC, vscc)
-            CS(i).Width = vih.BmiHeader.Width
-            CS(i).Height = vih.BmiHeader.Height
-            CS(i).AvgTimePerFrame = vih.AvgTimePerFrame
+            ' Only a VideoInfo block holds a VideoInfoHeader; any other capability keeps no size.
+            If pmt.formatType = FormatType.VideoInfo AndAlso pmt.formatPtr <> IntPtr.Zero Then
+                Marshal.PtrToStructure(pmt.formatPtr, vih)
+                Marshal.PtrToStructure(pSCC, vscc)
+                CS(i).Width = vih.BmiHeader.Width
+                CS(i).Height = vih.BmiHeader.Height
+                CS(i).AvgTimePerFrame = vih.AvgTimePerFrame
+            End If
             ' GetStreamCaps returns a new media type for each index, so each one is freed inside
             ' the loop.
             DsUtils.FreeAMMediaType(pmt)
@@ -194,13 +197,15 @@ Module ds
 
         ' Starting from the current format keeps every field except size and frame interval.
         StreamConfig.GetFormat(pmt)
-        Marshal.PtrToStructure(pmt.formatPtr, vih)
+        If pmt.formatType = FormatType.VideoInfo AndAlso pmt.formatPtr <> IntPtr.Zero Then
+            Marshal.PtrToStructure(pmt.formatPtr, vih)
 
-        vih.BmiHeader.Width = CameraSetting.Width
-        vih.BmiHeader.Height = CameraSetting.Height
-        vih.AvgTimePerFrame = CameraSetting.AvgTimePerFrame
+            vih.BmiHeader.Width = CameraSetting.Width
+            vih.BmiHeader.Height = CameraSetting.Height
+            vih.AvgTimePerFrame = CameraSetting.AvgTimePerFrame
 
-        Marshal.StructureToPtr(vih, pmt.formatPtr, True)
+            Marshal.StructureToPtr(vih, pmt.formatPtr, True)
+        End If
 
         StreamConfig.SetFormat(pmt)
 

@@ -20,6 +20,10 @@ Public Class Tests
         Assert.True(SetupGraph())
         Assert.Equal(1280, wid)
         Assert.Equal(720, hei)
+        ' A capability with no format block gives no size, and the camera still starts.
+        Environment.SetEnvironmentVariable("DSHOW_CAMERAS", "Odd Camera=,640x480")
+        camera_num = 0
+        Assert.True(SetupGraph())
     End Sub
 
     <Fact>

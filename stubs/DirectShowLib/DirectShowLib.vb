@@ -1,7 +1,8 @@
 ' Stand-in for DirectShowLib, the managed wrapper of Windows DirectShow, which is not to be had
 ' here: only the members that the program calls. The connected video cameras are read from the
-' environment variable DSHOW_CAMERAS, "name=WxH,WxH;name=WxH", one capability per WxH. The
-' renderer shows one still frame of the pin's format: the camera's name and size on white.
+' environment variable DSHOW_CAMERAS, "name=WxH,WxH;name=WxH", one capability per WxH; an empty
+' size is a capability with no format block. The pin takes only a format among its capabilities.
+' The renderer shows one still frame of the pin's format: the camera's name and size on white.
 
 Public Class FilterCategory
     Public Shared ReadOnly VideoInputDevice As New Guid("860BB310-5D01-11D0-BD3B-00A0C911CE86")
@@ -18,8 +19,13 @@ Public Enum WindowStyle
     Child = &H40000000
 End Enum
 
+Public Class FormatType
+    Public Shared ReadOnly VideoInfo As New Guid("05589F80-C356-11CE-BF01-00AA0055595A")
+End Class
+
 <StructLayout(LayoutKind.Sequential)>
 Public Class AMMediaType
+    Public formatType As Guid
     Public formatPtr As IntPtr
 End Class
 
@@ -74,6 +80,7 @@ Public Class DsDevice
         Dim pos As Integer = entry.LastIndexOf("="c)
         Name = entry.Substring(0, pos)
         For Each cap As String In entry.Substring(pos + 1).Split(","c)
+            If cap = "" Then Caps.Add(Nothing) : Continue For
             Dim size As String() = cap.Split("x"c)
             Dim vih As New VideoInfoHeader With {.AvgTimePerFrame = 333333}
             vih.BmiHeader.Width = CInt(size(0))
@@ -130,18 +137,20 @@ Friend Class CameraPin
 
     Sub New(device As DsDevice)
         Me.Device = device
-        Current = device.Caps(0)
+        Current = device.Caps.Find(Function(cap) cap IsNot Nothing)
     End Sub
 
     Private Shared Function NewMediaType(vih As VideoInfoHeader) As AMMediaType
-        Dim mt As New AMMediaType With {.formatPtr = Marshal.AllocCoTaskMem(Marshal.SizeOf(GetType(VideoInfoHeader)))}
+        If vih Is Nothing Then Return New AMMediaType()
+        Dim mt As New AMMediaType With {.formatType = FormatType.VideoInfo, .formatPtr = Marshal.AllocCoTaskMem(Marshal.SizeOf(GetType(VideoInfoHeader)))}
         Marshal.StructureToPtr(vih, mt.formatPtr, False)
         Return mt
     End Function
 
     Sub SetFormat(pmt As AMMediaType) Implements IAMStreamConfig.SetFormat
-        Current = New VideoInfoHeader()
-        Marshal.PtrToStructure(pmt.formatPtr, Current)
+        Dim vih As New VideoInfoHeader()
+        Marshal.PtrToStructure(pmt.formatPtr, vih)
+        If Device.Caps.Exists(Function(cap) cap IsNot Nothing AndAlso cap.BmiHeader.Equals(vih.BmiHeader)) Then Current = vih
     End Sub
 
     Sub GetFormat(ByRef pmt As AMMediaType) Implements IAMStreamConfig.GetFormat
