@@ -102,11 +102,7 @@ Module ds
     End Function
 
     Function GetCameraDeviceList() As String()
-        Dim videoDevice As DsDevice
         Dim videoDevices() As DsDevice = Nothing
-
-        '解放処理
-        videoDevice = Nothing
 
         'デバイスの列挙
         videoDevices = DsDevice.GetDevicesOfCat(FilterCategory.VideoInputDevice)
